@@ -158,6 +158,8 @@ Friend Class COOProcessor
         End Select
 
 
+        ' Without the overwrite flag an existing output file stays, and the PDF takes a unique name.
+        If Not m_bOwervriteExistingFile Then m_sOutputFilePath = CreateUnicueFileName(m_sOutputFilePath)
         Dim oOCfileToSaveAs As New Uri(m_sOutputFilePath)
 
         Try
@@ -191,7 +193,7 @@ Friend Class COOProcessor
 
         'Будем печатать все разом - Validate pages ranges
         Dim nRanges As Integer = m_PagesRange.GetItemsQuantity
-        If nRanges < 0 Then
+        If nRanges <= 0 Then
             SpannedMsgToLog(" PrintOOFile(): Document printing failed! No page ranges to print!")
             Return False
         End If
