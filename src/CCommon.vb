@@ -34,11 +34,11 @@ Friend Class CCommon
         Maximum = IIf((n1 > n2), n1, n2)
     End Function
     Public Function GetFileExt(ByRef sSrcPath As String) As String
-        GetFileExt = sSrcPath.Substring(sSrcPath.LastIndexOf("."))
+        GetFileExt = System.IO.Path.GetExtension(sSrcPath)
     End Function
     ''' <summary>
     ''' Adds " 1", " 2" and so on before the extension until no file has the name. For example, if
-    ''' "report.pdf" exists the result is "report 1.pdf". The path must contain a dot.
+    ''' "report.pdf" exists the result is "report 1.pdf".
     ''' </summary>
     Public Function CreateUnicueFileName(ByRef sSrcPath As String) As String
         Dim nIndex As Integer

@@ -160,9 +160,10 @@ Friend Class COOProcessor
 
         ' Without the overwrite flag an existing output file stays, and the PDF takes a unique name.
         If Not m_bOwervriteExistingFile Then m_sOutputFilePath = CreateUnicueFileName(m_sOutputFilePath)
-        Dim oOCfileToSaveAs As New Uri(m_sOutputFilePath)
 
         Try
+            ' A relative output path is taken from the current folder.
+            Dim oOCfileToSaveAs As New Uri(System.IO.Path.GetFullPath(m_sOutputFilePath))
 
             'Create the storeToURL filter to set for PDF output 
             Dim oTheFilterArguments(1)
@@ -234,14 +235,14 @@ Friend Class COOProcessor
         Try
             'Set printer
             Dim oPrinterDescriptor()
-            ReDim oPrinterDescriptor(1)
+            ReDim oPrinterDescriptor(0)
             oPrinterDescriptor(0) = MakePropertyValue("Name", m_sPrinterName, oSM)
             ' The printer must be set before Print is called.
             oDoc.setPrinter(oPrinterDescriptor)
 
             'Print
             Dim oPrintArguments()
-            ReDim oPrintArguments(4)
+            ReDim oPrintArguments(3)
             ' Wait makes Print return only after the job is handed over, so the document is not
             ' closed in the middle of printing.
             oPrintArguments(0) = MakePropertyValue("Wait", True, oSM)
@@ -330,7 +331,7 @@ Friend Class COOProcessor
         End If
 
 
-        Dim oOCdocFileToOpen As New Uri(m_sDocumentFile)
+        Dim oOCdocFileToOpen As New Uri(System.IO.Path.GetFullPath(m_sDocumentFile))
 
         Dim oDesk 'As unoidl.com.sun.star.lang.XMultiComponentFactory
         Dim oDoc, oSM

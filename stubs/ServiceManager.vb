@@ -34,11 +34,14 @@ Public Class Document
         m_sPath = sPath
     End Sub
 
+    ' Like the bridge, refuses an empty element, which is no PropertyValue.
     Private Shared Function GetArgument(ByVal args As Object(), ByVal sName As String) As Object
+        Dim oValue As Object = Nothing
         For Each oArg As PropertyValue In args
-            If oArg IsNot Nothing AndAlso oArg.Name = sName Then Return oArg.Value
+            If oArg Is Nothing Then Throw New ArgumentException("An empty element is no PropertyValue.")
+            If oArg.Name = sName Then oValue = oArg.Value
         Next
-        Return Nothing
+        Return oValue
     End Function
 
     ' Converts with soffice into a fresh folder, then moves the PDF to the URL's path.

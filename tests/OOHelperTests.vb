@@ -16,10 +16,12 @@ Public Class OOHelperTests
         Return sPath
     End Function
 
-    ' Returns the exit code; the process's standard output and error come back through sOut and sErr.
-    Private Shared Function RunHelper(ByRef sOut As String, ByRef sErr As String, ByVal ParamArray args As String()) As Integer
-        Dim oInfo As New ProcessStartInfo("mono", "OOHelper.exe " & String.Join(" ", args.Select(Function(a) """" & a & """")))
-        oInfo.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
+    ' Runs in the test's folder and returns the exit code; the process's standard output and error
+    ' come back through sOut and sErr.
+    Private Function RunHelper(ByRef sOut As String, ByRef sErr As String, ByVal ParamArray args As String()) As Integer
+        Dim sExe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OOHelper.exe")
+        Dim oInfo As New ProcessStartInfo("mono", String.Join(" ", {sExe}.Concat(args).Select(Function(a) """" & a & """")))
+        oInfo.WorkingDirectory = m_sDir
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
         oInfo.RedirectStandardError = True
@@ -51,6 +53,10 @@ Public Class OOHelperTests
         Assert.Equal(0, RunHelper(sOut, sErr, "convert", TempFile("doc.txt", "Hello"), "pdf", sPdf, "1", sLog))
         Assert.StartsWith("%PDF", File.ReadAllText(sPdf))
         Assert.Contains("<!--data-->" & vbLf & "  PageCount=", File.ReadAllText(sLog).Replace(vbCrLf, vbLf))
+        ' Relative paths, and a document name without an extension.
+        TempFile("notes", "Hello")
+        Assert.Equal(0, RunHelper(sOut, sErr, "convert", "notes", "pdf", "notes.pdf", "0", "no"))
+        Assert.StartsWith("%PDF", File.ReadAllText(TempFile("notes.pdf")))
     End Sub
 
     <Fact>
