@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Starts OOHelper.exe under Mono from the test output folder, as the calling program does. All
+' Starts the test output folder's OOHelper.exe under Mono, as the calling program does. All
 ' tests stand in one class, so that soffice runs, which share one profile, never overlap.
 Public Class OOHelperTests
     Private ReadOnly m_sDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
