@@ -121,11 +121,11 @@ Friend Class CCommon
             TextMsgToLog("<!--/data-->")
             SpannedMsgToLog("CloseHelperApp( 'success' )")
             SpannedMsgToLog("------------------------------")
-            ExitProcess(0)
+            ExitProcess(iRetcode.irc_Ok)
         Else
             SpannedMsgToLog("CloseHelperApp( 'FAIL!' )")
             SpannedMsgToLog("------------------------------")
-            ExitProcess(1)
+            ExitProcess(iRetcode.irc_Error)
         End If
     End Sub
 
