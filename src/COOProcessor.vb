@@ -366,10 +366,8 @@ Friend Class COOProcessor
             bResult = PrintOOFile(oSM, oDoc)
 
         ElseIf m_sHelperAction = m_sCONVERT Then
-            Dim sOutputFMT As String = m_sOutputFMT.ToLower
-
             ' PDF is the only supported output format.
-            Select Case sOutputFMT
+            Select Case m_sOutputFMT
                 Case "pdf"
                     bResult = SaveAsPDF(oSM, oDoc)
                 Case Else
