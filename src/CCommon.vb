@@ -6,7 +6,7 @@ Friend Class CCommon
 
     Public Const m_sPRINT As String = "print"
     Public Const m_sCONVERT As String = "convert"
-    Public m_bOlwaysCreateNewCOMServerInstance = True
+    Public m_bAlwaysCreateNewCOMServerInstance = True
     Public Const msoFalse As Integer = 0
     Public Const msoTrue As Integer = -1
     Public Const msoFeatureInstallNone As Integer = 0
@@ -40,14 +40,14 @@ Friend Class CCommon
     ''' Adds " 1", " 2" and so on before the extension until no file has the name. For example, if
     ''' "report.pdf" exists the result is "report 1.pdf".
     ''' </summary>
-    Public Function CreateUnicueFileName(ByRef sSrcPath As String) As String
+    Public Function CreateUniqueFileName(ByRef sSrcPath As String) As String
         Dim nIndex As Integer
         Dim sFileExt As String = GetFileExt(sSrcPath)
         Dim sFilePathWithoutExt As String = sSrcPath.Substring(0, sSrcPath.Length - sFileExt.Length)
-        CreateUnicueFileName = sSrcPath
+        CreateUniqueFileName = sSrcPath
         nIndex = 1
-        While System.IO.File.Exists(CreateUnicueFileName)
-            CreateUnicueFileName = sFilePathWithoutExt & " " & CStr(nIndex) & sFileExt
+        While System.IO.File.Exists(CreateUniqueFileName)
+            CreateUniqueFileName = sFilePathWithoutExt & " " & CStr(nIndex) & sFileExt
             nIndex += 1
         End While
     End Function
@@ -137,7 +137,7 @@ Friend Class CCommon
         ' ReleaseCOMServerObject will then not quit the server.
         m_iCOMServerCreationStatus = iCOMServerCreationStatus.nError
         m_COMServerQuitFuncRef = QFunc
-        If m_bOlwaysCreateNewCOMServerInstance Then
+        If m_bAlwaysCreateNewCOMServerInstance Then
             m_SrvObject = CreateObject(sCOMServerName)
             m_iCOMServerCreationStatus = iCOMServerCreationStatus.nCreateObject
             SpannedMsgToLog("GetComServerObject(): Instance is created: '" & sCOMServerName & "'.")

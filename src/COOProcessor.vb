@@ -20,7 +20,7 @@ Friend Class COOProcessor
     Public m_PagesRange As New CRangesCollection
     Public m_sOutputFMT As String
     Public m_sOutputFilePath As String
-    Public m_bOwervriteExistingFile As Boolean = False
+    Public m_bOverwriteExistingFile As Boolean = False
     Public m_sDocumentFile As String
 
 #End Region 'Member declaration
@@ -85,7 +85,7 @@ Friend Class COOProcessor
             m_sDocumentFile = sCmdLine.GetValue(2)
             m_sOutputFMT = sCmdLine.GetValue(3).ToLower
             m_sOutputFilePath = sCmdLine.GetValue(4)
-            m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(sCmdLine.GetValue(5)))
+            m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(sCmdLine.GetValue(5)))
 
             SetLogFilePath(sCmdLine.GetValue(6).ToString.ToLower)
 
@@ -159,7 +159,7 @@ Friend Class COOProcessor
 
 
         ' Without the overwrite flag an existing output file stays, and the PDF takes a unique name.
-        If Not m_bOwervriteExistingFile Then m_sOutputFilePath = CreateUnicueFileName(m_sOutputFilePath)
+        If Not m_bOverwriteExistingFile Then m_sOutputFilePath = CreateUniqueFileName(m_sOutputFilePath)
 
         Try
             ' A relative output path is taken from the current folder.
@@ -204,8 +204,8 @@ Friend Class COOProcessor
         Dim sPagesToPrint As String = ""
 
         For i As Integer = 0 To nRanges - 1
-            nPageFrom = Maximum(0, m_PagesRange.GeItem(i).nFirst)
-            nPageTo = m_PagesRange.GeItem(i).nLast
+            nPageFrom = Maximum(0, m_PagesRange.GetItem(i).nFirst)
+            nPageTo = m_PagesRange.GetItem(i).nLast
 
             ' The loop stops here; ranges already collected are still printed.
             If nPageFrom > nTotalPages Then
