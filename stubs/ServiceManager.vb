@@ -44,7 +44,7 @@ Public Class Document
         Return oValue
     End Function
 
-    ' Converts with soffice into a fresh folder, then moves the PDF to the URL's path.
+    ' Converts with soffice into a fresh folder, then copies the PDF to the URL's path.
     Public Sub storeToURL(ByVal sURL As String, ByVal args As Object())
         Dim sOutDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(sOutDir)
